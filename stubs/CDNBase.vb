@@ -100,7 +100,7 @@ Namespace CDNBase
     End Interface
 
     Public Class Kolekcja
-        Implements ICollection
+        Implements ICollection, IEnumerable
         Private ReadOnly _Sesja As AdoSession
         Private ReadOnly _Kontener As XElement
         Private ReadOnly _Nazwa_Elementu As String
@@ -141,6 +141,10 @@ Namespace CDNBase
             _Rekord.Sesja = _Sesja
             _Rekord.Sekcja = _Kontener
             Return _Rekord
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _Kontener.Elements(_Nazwa_Elementu).Select(Function(e) Opakuj(e)).ToList().GetEnumerator()
         End Function
 
         Public Function AddNew(Optional Argument As Object = Nothing) As Object Implements ICollection.AddNew

@@ -873,6 +873,8 @@ Public Class Form1
 
     Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
         WindowState = FormWindowState.Normal
+        ' Under Mono the window can stay iconified after ShowInTaskbar changed; activating brings it back.
+        Activate()
     End Sub
 
     Private Sub Button_Eksportuj_Click(sender As Object, e As EventArgs)

@@ -42,7 +42,7 @@ Public Class Form_Opcje
     Public Sub New()
         Text = "Opcje"
         ClientSize = New Size(700, 560)
-        StartPosition = FormStartPosition.CenterParent
+        StartPosition = FormStartPosition.CenterScreen
         Dim Tabela As New TableLayoutPanel With {.Dock = DockStyle.Fill, .AutoScroll = True, .ColumnCount = 2}
         Tabela.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 55))
         Tabela.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 45))

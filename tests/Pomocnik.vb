@@ -38,7 +38,7 @@ Friend Module Pomocnik
                                 Gotowe.Set()
                             End Try
                         End Sub)
-            Gotowe.Wait()
+            If Not Gotowe.Wait(TimeSpan.FromMinutes(2)) Then Throw New TimeoutException("The test's body did not end: a window left open?")
         End Using
         If Blad IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Blad).Throw()
     End Sub

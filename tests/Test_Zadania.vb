@@ -64,6 +64,8 @@ Public Class Test_Zadania
                         Dim RO = Dokumenty_RO()
                         Assert.Equal({"RO/1/" & Now.Year, "RO/2/" & Now.Year}, RO.Select(Function(d) d.@TrN_NumerPelny))
                         Assert.Equal({"1001", "ABC", "ABC", "przelew", "", "1", "500100200"}, {RO(0).@TrN_NumerObcy, RO(0).@TrN_PodmiotKod, RO(0).@TrN_OdbiorcaKod, RO(0).@TrN_FormaPlatnosci, If(RO(0).@TrN_Waluta, ""), RO(0).@TrN_Bufor, RO(0).@TrN_OdbTelefon})
+                        Assert.Equal({"2024-05-01", "2024-05-11", "2"}, {RO(0).@TrN_DataSprzedazy, RO(0).@TrN_DataWys, RO(0).@TrN_TypNB})
+                        Assert.Contains("ORDER_STATUS:WC-PROCESSING", RO(0).@TrN_Uwagi)
                         Assert.Equal({"Dostawa 1 15.5 0 23", "PEN-16 2 49.9 0 23"}, RO(0).<Elementy>.<Element>.Select(Function(e) String.Join(" ", e.@Twr_Kod, e.@Ilosc, e.@CenaT, e.@CenaWWD, e.@StawkaVAT)))
                         Assert.Equal({"KOLOR_MALOWANIA"}, RO(0).<Elementy>.<Element>(1).<Atrybuty>.<Atrybut>.Select(Function(a) a.@Kod).Skip(1))
                         Assert.Equal({"Aplikacja", "SHIPPING_METHOD_TITLE", "ORDER_STATUS", "PACZKOMAT_KOD", "Status"}, RO(0).<Atrybuty>.<Atrybut>.Select(Function(a) a.@Kod))

@@ -35,12 +35,12 @@ Public Module JK_Module_Optima
         If Forma IsNot Nothing Then Forma.TSL_Status.Text = "Wylogowano."
     End Sub
 
-    ''' <summary>The RO (type Typ, number from the definition Symbol) that this program made for the order number NumerObcy, else Nothing.</summary>
-    Private Function Znajdz_Dokument(NumerObcy As String, Symbol As String, Typ As Integer, Kod_Atrybutu_Aplikacji As String) As CDNHlmn.IDokumentHaMag
+    ''' <summary>The RO documents (type Typ, numbered from the definition Symbol) that this program made: they carry its attribute.</summary>
+    Private Function Dokumenty_RO_Programu(Symbol As String, Typ As Integer, Kod_Atrybutu_Aplikacji As String) As List(Of CDNHlmn.IDokumentHaMag)
         Dim Dokumenty As IEnumerable = JK_OPT_Login.CreateSession.CreateObject("CDN.DokumentyHaMag")
-        Return Dokumenty.Cast(Of CDNHlmn.IDokumentHaMag).FirstOrDefault(
-            Function(d) d.TypDokumentu = Typ AndAlso d.NumerPelny.StartsWith(Symbol & "/") AndAlso d.NumerObcy = NumerObcy AndAlso
-                        Znajdz_Atrybut(d.Atrybuty, Kod_Atrybutu_Aplikacji) IsNot Nothing)
+        Return Dokumenty.Cast(Of CDNHlmn.IDokumentHaMag).Where(
+            Function(d) d.TypDokumentu = Typ AndAlso d.NumerPelny.StartsWith(Symbol & "/") AndAlso
+                        Znajdz_Atrybut(d.Atrybuty, Kod_Atrybutu_Aplikacji) IsNot Nothing).ToList
     End Function
 
     Private Function Znajdz_Atrybut(Atrybuty As IEnumerable, Kod As String) As CDNHeal.DokAtrybut
@@ -49,8 +49,9 @@ Public Module JK_Module_Optima
 
     ''' <summary>An order that already has its RO takes that RO's status attribute as its StatusDokumentu.</summary>
     Public Sub Oddaj_ATR_Status_by_TrN_NumerObcy(Dokumenty As Dokumenty_HA_Class, Kod_Atrybutu_Statusu As String, Symbol As String, Typ As Integer, Kod_Atrybutu_Aplikacji As String, Forma As Form_Pusta)
+        Dim RO_Programu = Dokumenty_RO_Programu(Symbol, Typ, Kod_Atrybutu_Aplikacji)
         For Each Dokument In Dokumenty.Dokumenty_HA
-            Dim RO = Znajdz_Dokument(Dokument.NumerPelny, Symbol, Typ, Kod_Atrybutu_Aplikacji)
+            Dim RO = RO_Programu.FirstOrDefault(Function(d) d.NumerObcy = Dokument.NumerPelny)
             Dim Status = If(RO Is Nothing, Nothing, Znajdz_Atrybut(RO.Atrybuty, Kod_Atrybutu_Statusu))
             If Status IsNot Nothing Then
                 Dokument.StatusDokumentu = Status.Wartosc
@@ -73,8 +74,9 @@ Public Module JK_Module_Optima
     ''' <summary>Drops the orders whose number (after Prefiks_Numeru) is already the NumerObcy of an RO this program made; Pokaz_Komunikat also lists them in a message.</summary>
     Public Sub Kontrola_Duplikacji_RO_TrN_NumerObcy(Pokaz_Komunikat As Boolean, Dokumenty As Dokumenty_HA_Class, Symbol As String, Kod_Atrybutu_Aplikacji As String, Forma As Form_Pusta, Prefiks_Numeru As String)
         Dim Pominiete As New List(Of String)
+        Dim RO_Programu = Dokumenty_RO_Programu(Symbol, 308, Kod_Atrybutu_Aplikacji)
         For Each Dokument In Dokumenty.Dokumenty_HA.ToList
-            Dim RO = Znajdz_Dokument(Prefiks_Numeru & Dokument.NumerPelny, Symbol, 308, Kod_Atrybutu_Aplikacji)
+            Dim RO = RO_Programu.FirstOrDefault(Function(d) d.NumerObcy = Prefiks_Numeru & Dokument.NumerPelny)
             If RO IsNot Nothing Then
                 Dokumenty.Dokumenty_HA.Remove(Dokument)
                 Pominiete.Add(Dokument.NumerPelny)

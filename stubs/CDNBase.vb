@@ -174,6 +174,11 @@ Namespace CDNBase
             Return If(Tekst = "", 0, Double.Parse(Tekst, CultureInfo.InvariantCulture))
         End Function
 
+        Friend Function Data(Nazwa As String) As Date
+            Dim Tekst = Pobierz(Nazwa)
+            Return If(Tekst = "", Date.MinValue, Date.Parse(Tekst, CultureInfo.InvariantCulture))
+        End Function
+
         Friend Sub Ustaw(Nazwa As String, Wartosc As Object)
             Dane.SetAttributeValue(Nazwa, If(TypeOf Wartosc Is Date, CDate(Wartosc).ToString("yyyy-MM-dd"), Convert.ToString(Wartosc, CultureInfo.InvariantCulture)))
         End Sub

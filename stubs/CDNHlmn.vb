@@ -194,7 +194,7 @@ Namespace CDNHlmn
 
         Public Property DataSprzedazy As Date
             Get
-                Return If(Pobierz("TrN_DataSprzedazy") = "", Date.MinValue, Date.Parse(Pobierz("TrN_DataSprzedazy"), Globalization.CultureInfo.InvariantCulture))
+                Return Data("TrN_DataSprzedazy")
             End Get
             Set(value As Date)
                 Ustaw("TrN_DataSprzedazy", value)
@@ -203,7 +203,7 @@ Namespace CDNHlmn
 
         Public Property DataWys As Date
             Get
-                Return If(Pobierz("TrN_DataWys") = "", Date.MinValue, Date.Parse(Pobierz("TrN_DataWys"), Globalization.CultureInfo.InvariantCulture))
+                Return Data("TrN_DataWys")
             End Get
             Set(value As Date)
                 Ustaw("TrN_DataWys", value)

@@ -47,11 +47,17 @@ Friend Module Pomocnik
 
     ''' <summary>A copy of the sample company in a new folder, which the stand-in then reads.</summary>
     Public Function Nowa_Firma() As String
-        Katalog_Firmy = Path.Combine(Path.GetTempPath(), "firma_" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(Katalog_Firmy)
+        Katalog_Firmy = Nowy_Katalog()
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Firmy", "DEMO.xml"), Path.Combine(Katalog_Firmy, "DEMO.xml"))
         Environment.SetEnvironmentVariable("CDN_FIRMY", Katalog_Firmy)
         Return Katalog_Firmy
+    End Function
+
+    ''' <summary>A new empty folder in the temporary folder.</summary>
+    Public Function Nowy_Katalog() As String
+        Dim Katalog = Path.Combine(Path.GetTempPath(), "jk_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Katalog)
+        Return Katalog
     End Function
 
     Public Function Firma() As XDocument

@@ -31,12 +31,6 @@ Public Class Test_Automat
         Serwer.WaitForExit()
     End Sub
 
-    Private Shared Function Nowy_Katalog() As String
-        Dim Katalog = Path.Combine(Path.GetTempPath(), "ftp_" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(Katalog)
-        Return Katalog
-    End Function
-
     <Fact>
     Public Sub Automat_FTP_pobiera_importuje_przenosi_i_kasuje_stare_przetworzone()
         Directory.CreateDirectory(Path.Combine(Katalog_Serwera, "Wczytane"))

@@ -104,6 +104,7 @@ Public Class Form1
         ' shown.
         Module_JK_Tabele.Ustal_Connection(Me, False, "KB;KP")
         If Tag = False Then
+            NotifyIcon1.Dispose() ' Under Mono a tray icon left to the finalizer at exit hangs the process.
             End
         End If
     End Sub
@@ -869,6 +870,11 @@ Public Class Form1
         Else
             ShowInTaskbar = True
         End If
+    End Sub
+
+    Private Sub Form1_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        ' Under Mono a tray icon left to the finalizer at exit hangs the process; it goes here, on the UI thread.
+        NotifyIcon1.Dispose()
     End Sub
 
     Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick

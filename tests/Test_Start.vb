@@ -21,4 +21,16 @@ Public Class Test_Start
                     End Sub)
     End Sub
 
+    ''' <summary>Under Mono a tray icon left to the finalizer at exit keeps the process from ending.</summary>
+    <Fact>
+    Public Sub Zamkniecie_okna_zwalnia_ikone_w_zasobniku()
+        Na_Watku_UI(Sub()
+                        Dim Forma = Nowy_Form1()
+                        Dim Zwolniona = False
+                        AddHandler Forma.NotifyIcon1.Disposed, Sub() Zwolniona = True
+                        Forma.Close()
+                        Assert.True(Zwolniona)
+                    End Sub)
+    End Sub
+
 End Class

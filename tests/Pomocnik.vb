@@ -85,15 +85,26 @@ Friend Module Pomocnik
         Return Forma
     End Function
 
-    ''' <summary>Runs Dzialanie; each modal window it opens is handed to Okno, else closed. Returns their titles.</summary>
+    ''' <summary>
+    ''' Runs Dzialanie; each modal window it opens, the topmost first, is handed to Okno, else closed. Returns their titles, once each.
+    ''' A window is handled from the message loop, one step at a time, so that a notice it brings reaches the timer too.
+    ''' </summary>
     Public Function Z_Oknami(Dzialanie As Action, Optional Okno As Action(Of Form) = Nothing) As List(Of String)
         Dim Tytuly As New List(Of String)
+        Dim Widziane As New HashSet(Of Form)
+        Dim W_Toku As New HashSet(Of Form)
         Dim Zegar As New Windows.Forms.Timer With {.Interval = 300}
         AddHandler Zegar.Tick, Sub()
-                                   For Each _Okno In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList
-                                       Tytuly.Add(_Okno.Text)
-                                       If Okno IsNot Nothing Then Okno(_Okno) Else _Okno.Close()
-                                   Next
+                                   Dim _Okno = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal)
+                                   If _Okno Is Nothing OrElse Not W_Toku.Add(_Okno) Then Return
+                                   If Widziane.Add(_Okno) Then Tytuly.Add(_Okno.Text)
+                                   _Okno.BeginInvoke(New Action(Sub()
+                                                                    Try
+                                                                        If Okno IsNot Nothing Then Okno(_Okno) Else _Okno.Close()
+                                                                    Finally
+                                                                        W_Toku.Remove(_Okno)
+                                                                    End Try
+                                                                End Sub))
                                End Sub
         Zegar.Start()
         Try
@@ -104,30 +115,37 @@ Friend Module Pomocnik
         Return Tytuly
     End Function
 
-    ''' <summary>Lets the window manager and the form handle what a step set off.</summary>
-    Public Sub Czekaj()
-        For i = 1 To 20
+    ''' <summary>Lets the window manager and the form handle what a step set off, until Gotowe holds or 10 s have passed.</summary>
+    Public Sub Czekaj(Gotowe As Func(Of Boolean))
+        Dim Koniec = Now.AddSeconds(10)
+        Do Until Gotowe() OrElse Now > Koniec
             Thread.Sleep(50)
             Application.DoEvents()
-        Next
+        Loop
     End Sub
 
     Public Function Kontrolki(Rodzic As Control) As IEnumerable(Of Control)
         Return Rodzic.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Kontrolki(c)))
     End Function
 
-    ''' <summary>The user's way to read a file: the button, the file's path typed into the dialog, Open.</summary>
+    ''' <summary>The user's way to read a file: the button, the file's own small folder and then its path typed into the dialog, Open.</summary>
     Public Function Wczytaj_Plik(Forma As Form1, Zawartosc As String) As List(Of String)
-        Dim Plik = IO.Path.Combine(IO.Path.GetTempPath(), "zamowienia_" & Guid.NewGuid.ToString("N") & ".xml")
+        Dim Plik = IO.Path.Combine(Nowy_Katalog(), "zamowienia.xml")
         IO.File.WriteAllText(Plik, Zawartosc)
+        Dim Nazwa As ComboBox = Nothing
         Return Z_Oknami(Sub() Forma.Button_Wczytaj.PerformClick(),
                         Sub(Okno)
-                            If TypeOf Okno Is Form_Komunikat Then
-                                Okno.Close()
+                            Dim Otworz = Kontrolki(Okno).OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Open")
+                            If Otworz Is Nothing Then
+                                ' The program's message, or a notice of the dialog's own (as over a folder that is gone): OK.
+                                Kontrolki(Okno).OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick()
                                 Return
                             End If
-                            Kontrolki(Okno).OfType(Of ComboBox).First(Function(c) c.Text = "*.xml").Text = Plik
-                            Kontrolki(Okno).OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                            If Nazwa Is Nothing Then Nazwa = Kontrolki(Okno).OfType(Of ComboBox).First(Function(c) c.Text = "*.xml")
+                            Nazwa.Text = IO.Path.GetDirectoryName(Plik)
+                            Otworz.PerformClick()
+                            Nazwa.Text = Plik
+                            Otworz.PerformClick()
                         End Sub)
     End Function
 

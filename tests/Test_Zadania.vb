@@ -87,11 +87,11 @@ Public Class Test_Zadania
         Na_Watku_UI(Sub()
                         Dim Forma = Nowy_Form1()
                         Forma.WindowState = FormWindowState.Minimized
-                        Czekaj()
+                        Czekaj(Function() Not Forma.ShowInTaskbar AndAlso Form.ActiveForm IsNot Forma)
                         Assert.False(Forma.ShowInTaskbar)
                         Assert.NotSame(Forma, Form.ActiveForm)
                         GetType(NotifyIcon).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Forma.NotifyIcon1, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
-                        Czekaj()
+                        Czekaj(Function() Forma.WindowState = FormWindowState.Normal AndAlso Form.ActiveForm Is Forma)
                         Assert.Equal(FormWindowState.Normal, Forma.WindowState)
                         Assert.Same(Forma, Form.ActiveForm)
                     End Sub)

@@ -132,6 +132,8 @@ Public Class Form1
             GroupBox3.Enabled = True
         Catch EX As Exception
             LOG_Zapisz_do_LOGu("Błąd! (Button_Zapisz_Click) => " & EX.Message, "", "Ścieżka do plików LOG")
+            JK_Powiedz(False)
+            GroupBox3.Enabled = True
         End Try
 
         ' Disabled after every attempt, so a batch can be generated only once per read.
@@ -890,10 +892,10 @@ Public Class Form1
 
     ''' <summary>
     ''' Timer handler in FTP mode. The timer is stopped for the whole run and restarted at the end,
-    ''' also after an error, which is swallowed. Each XML file in the remote folder is downloaded,
-    ''' saved locally, read and turned into documents. The file is moved on the server into the
-    ''' processed folder only when generation succeeds, so a failed file is tried again on the next
-    ''' run.
+    ''' also after an error, which goes to the status window. Each XML file in the remote folder is
+    ''' downloaded, saved locally, read and turned into documents. The file is moved on the server
+    ''' into the processed folder only when generation succeeds, so a failed file is tried again on
+    ''' the next run.
     ''' </summary>
     Private Sub Importuj_z_FTP()
         JK_Automat1.Timer_Stop("automat wstrzymany")
@@ -984,6 +986,7 @@ Public Class Form1
                             ' appears in the next listing.
                             _FtpRequest.RenameTo = "./" & katalog_bufor_plikow_XLSX & nazwa_pliku
                             Dim _FtpResponse As FtpWebResponse = CType(_FtpRequest.GetResponse(), FtpWebResponse)
+                            _FtpResponse.Close()
                             oo()
 
                         Else
@@ -1059,6 +1062,7 @@ Public Class Form1
                         _FtpRequest.Credentials = New NetworkCredential(FTPLogin, FTPHaslo)
 
                         Dim _FtpResponse As FtpWebResponse = CType(_FtpRequest.GetResponse(), FtpWebResponse)
+                        _FtpResponse.Close()
                         oo()
 
                     End If
@@ -1069,6 +1073,9 @@ Public Class Form1
 
         Catch ex2 As Exception
             oo()
+            _Bledy_Obsluga_Komunikatow_Catch("#CBłąd!", ex2)
+            JK_Powiedz(False)
+            GroupBox3.Enabled = True
         End Try
 
         JK_Automat1.Timer_Start()
@@ -1170,6 +1177,8 @@ Public Class Form1
                                     Dim download = CType(FtpWebRequest.Create(source), FtpWebRequest)
                                     download.Method = WebRequestMethods.Ftp.UploadFile
                                     download.Credentials = New System.Net.NetworkCredential(FTPLogin_FTP_Export, FTPHaslo_FTP_Export)
+                                    download.UsePassive = Not FTP_active_FTP_Export
+                                    download.Timeout = FTPTimeout_FTP_Export
 
                                     ' Copy the contents of the file to the request stream.
                                     Using sourceStream As Stream = File.OpenRead(_Plik)

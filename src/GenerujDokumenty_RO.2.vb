@@ -697,6 +697,16 @@ Module GenerujDokumenty_RO
                         ListaStatusow.Item(Numer_ID_Zapisywanego) = IIf(Faktura.Bufor = 1,
                                                                         _Status_Dokumentu_Bufor,
                                                                         _Status_Dokumentu_Nie_Bufor)
+                        Dim Atrybuty_temp2 As Atrybuty_Class = New Atrybuty_Class
+                        Atrybuty_temp2.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Kod = _Kod_atrybutu_nazwa_Statusu_Dokumentu,
+                                                    .Wartosc = ListaStatusow.Item(Numer_ID_Zapisywanego)})
+                        JK_OPT_Dodaj_Atrybuty_Do_Obiektu_HA(Faktura,
+                                                      Nothing,
+                                                      False,
+                                                      Atrybuty_temp2.Atrybuty,
+                                                      My.Forms.Form1,
+                                                      True)
+                        JK_OPT_Sesja.Save()
 
                         Form_Status_Dodaj_Opis("#NZapisano dokument: " & Faktura.NumerPelny, False, "", False, False)
                         TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca,

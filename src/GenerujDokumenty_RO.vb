@@ -217,10 +217,10 @@ Module GenerujDokumenty_RO
                                     ' attribute.
                                     JK_OPT_Sesja.Save()
                                     'Zapisywanie gotowego dokumentu do Optimy 
-                                    ListaStatusow(.NumerIDObcegoDokumentu) = IIf(Faktura.Bufor = 1, _Status_Dokumentu_Bufor, _Status_Dokumentu_Zatwierdzony)
-                                    Dim _Atrybuty_Statusu As JK_Struktury.Atrybuty_Class = Nothing
+                                    ListaStatusow(_Dokumenty_HA.Dokumenty_HA(_Licznik_ - 1).NumerIDObcegoDokumentu) = IIf(Faktura.Bufor = 1, _Status_Dokumentu_Bufor, _Status_Dokumentu_Zatwierdzony)
+                                    Dim _Atrybuty_Statusu As New JK_Struktury.Atrybuty_Class
                                     With _Atrybuty_Statusu
-                                        .DodajAtrybut(New JK_Struktury.Atrybuty_Class.Atrybut With {.Kod = _Kod_atrybutu_Status_Dokumentu, .Wartosc = ListaStatusow(_Dokument.NumerIDObcegoDokumentu)})
+                                        .DodajAtrybut(New JK_Struktury.Atrybuty_Class.Atrybut With {.Kod = _Kod_atrybutu_Status_Dokumentu, .Wartosc = ListaStatusow(_Dokumenty_HA.Dokumenty_HA(_Licznik_ - 1).NumerIDObcegoDokumentu)})
                                         JK_OPT_Dodaj_Atrybuty_Do_Obiektu_HA(Faktura, JK_OPT_Dodaj_Atrybut_Do_Obiektu_HA_Enum_TypObiektu.IDokumentHaMag, False, .Atrybuty, Form1, True)
                                     End With
 
@@ -454,7 +454,7 @@ Module GenerujDokumenty_RO
 
 
                             'Dopisywani eatrybutu Auto - kod importu
-                            Dim _Atrybuty_Aplikacji As JK_Struktury.Atrybuty_Class = Nothing
+                            Dim _Atrybuty_Aplikacji As New JK_Struktury.Atrybuty_Class
                             With _Atrybuty_Aplikacji
                                 ' The value has the form "AssemblyName [v.
                                 ' major.minor.build.revision]" of the importing executable.
@@ -492,7 +492,13 @@ Module GenerujDokumenty_RO
                         JK_OPT_Sesja.Save()
                         'Zapisywanie gotowego dokumentu do Optimy 
 
-                        ListaStatusow(_Dokument.NumerIDObcegoDokumentu) = IIf(Faktura.Bufor = 1, _Status_Dokumentu_Bufor, _Status_Dokumentu_Zatwierdzony)
+                        ListaStatusow(_Dokumenty_HA.Dokumenty_HA(_Licznik_ - 1).NumerIDObcegoDokumentu) = IIf(Faktura.Bufor = 1, _Status_Dokumentu_Bufor, _Status_Dokumentu_Zatwierdzony)
+                        Dim _Atrybuty_Statusu As New JK_Struktury.Atrybuty_Class
+                        With _Atrybuty_Statusu
+                            .DodajAtrybut(New JK_Struktury.Atrybuty_Class.Atrybut With {.Kod = _Kod_atrybutu_Status_Dokumentu, .Wartosc = ListaStatusow(_Dokumenty_HA.Dokumenty_HA(_Licznik_ - 1).NumerIDObcegoDokumentu)})
+                            JK_OPT_Dodaj_Atrybuty_Do_Obiektu_HA(Faktura, JK_OPT_Dodaj_Atrybut_Do_Obiektu_HA_Enum_TypObiektu.IDokumentHaMag, False, .Atrybuty, Form1, True)
+                        End With
+                        JK_OPT_Sesja.Save()
 
                         Form_Status_Dodaj_Opis("#NZapisano dokument: " & Faktura.NumerPelny, False, "", False, False)
                         Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.ZAPISZ_OK, "Zapisano dokument: " & Faktura.NumerPelny, False, False)

@@ -72,13 +72,14 @@ Public Class Test_Zadania
                         Assert.Equal("wc-checkout-draft", RO(0).<Atrybuty>.<Atrybut>.Last.@Wartosc)
                         Assert.Equal({"!NIEOKREŚLONY!", "!NIEOKREŚLONY!", "EUR", "gotówka"}, {RO(1).@TrN_PodmiotKod, RO(1).@TrN_OdbiorcaKod, RO(1).@TrN_Waluta, RO(1).@TrN_FormaPlatnosci})
                         Assert.Equal({"Dostawa 0 5", "ETUI 0 10"}, RO(1).<Elementy>.<Element>.Select(Function(e) String.Join(" ", e.@Twr_Kod, e.@CenaT, e.@CenaWWD)))
+                        Assert.Equal("Status=wc-checkout-draft", RO(1).<Atrybuty>.<Atrybut>.Select(Function(a) a.@Kod & "=" & a.@Wartosc).Last)
                         Assert.Equal({"1001=wc-checkout-draft", "1002=wc-checkout-draft"}, GenerujDokumenty_RO.ListaStatusow.Select(Function(s) s.Key & "=" & s.Value))
                         Assert.False(Forma.Button_Zapisz.Enabled)
 
                         Wczytaj_Plik(Forma, Dwa_Zamowienia)
                         Forma.Button_Zapisz.PerformClick()
                         Assert.Equal(2, Dokumenty_RO().Count)
-                        Assert.Equal({"1001=wc-checkout-draft", "1002=WC-PROCESSING"}, GenerujDokumenty_RO.ListaStatusow.Select(Function(s) s.Key & "=" & s.Value))
+                        Assert.Equal({"1001=wc-checkout-draft", "1002=wc-checkout-draft"}, GenerujDokumenty_RO.ListaStatusow.Select(Function(s) s.Key & "=" & s.Value))
                     End Sub)
     End Sub
 

@@ -903,7 +903,7 @@ Public Class Form1
 
         Try
             Dim katalog_bufor_plikow As String = JK_LastChar(Rejestr_Odczytaj("Katalog plików na dysku").ToString.Trim, "\")
-            Dim katalog_bufor_plikow_XLSX As String = JK_LastChar(Rejestr_Odczytaj("Nazwa folderu dla zaimportowanych plików").ToString.Trim, "/")
+            Dim nazwa_folderu_zaimportowanych As String = JK_LastChar(Rejestr_Odczytaj("Nazwa folderu dla zaimportowanych plików").ToString.Trim, "/")
             Dim FTPAdres As String = JK_LastChar(Rejestr_Odczytaj("Adres FTP").ToString.Trim, "/")
             Dim FTPLogin As String = Rejestr_Odczytaj("Użytkownik FTP").ToString.Trim
             Dim FTPHaslo As String = Rejestr_Odczytaj("Hasło FTP").ToString.Trim
@@ -973,10 +973,6 @@ Public Class Form1
                         JK_Powiedz()
                         If Generuj_Dokumenty_RO1(Me) Then
                             ' zmiana nazwy pliku
-                            ' zmiana nazwy pliku
-                            ' zmiana nazwy pliku
-                            ' zmiana nazwy pliku
-                            ' zmiana nazwy pliku
                             Dim _Uri As New Uri(FTPAdres & nazwa_pliku)
                             Dim _FtpRequest As FtpWebRequest = WebRequest.Create(_Uri)
                             _FtpRequest.Method = System.Net.WebRequestMethods.Ftp.Rename
@@ -984,7 +980,7 @@ Public Class Form1
                             ' The target is relative to the listed directory, so with the default
                             ' setting the file moves into its "Wczytane" subfolder and no longer
                             ' appears in the next listing.
-                            _FtpRequest.RenameTo = "./" & katalog_bufor_plikow_XLSX & nazwa_pliku
+                            _FtpRequest.RenameTo = "./" & nazwa_folderu_zaimportowanych & nazwa_pliku
                             Dim _FtpResponse As FtpWebResponse = CType(_FtpRequest.GetResponse(), FtpWebResponse)
                             _FtpResponse.Close()
                             oo()
@@ -1008,7 +1004,7 @@ Public Class Form1
 
                 Dim _Lista_plikow_na_FTP2 As New List(Of String)
 
-                Dim request2 As FtpWebRequest = WebRequest.Create(New Uri(JK_LastChar(FTPAdres, "/") & JK_LastChar(katalog_bufor_plikow_XLSX, "/")))
+                Dim request2 As FtpWebRequest = WebRequest.Create(New Uri(JK_LastChar(FTPAdres, "/") & JK_LastChar(nazwa_folderu_zaimportowanych, "/")))
                 request2.UsePassive = Not FTP_active
                 request2.Timeout = FTPTimeout
                 request2.Method = WebRequestMethods.Ftp.ListDirectoryDetails
@@ -1034,11 +1030,11 @@ Public Class Form1
                 ' day, group 3 either a time "hh:mm" or a year, and group 4 the file name, which
                 ' may contain spaces. Example: "-rw-r--r-- 1 u g 1234 Mar  5 14:22 order 1.xml"
                 ' gives "Mar", "  5", " 14:22" and "order 1.xml".
-                Dim reggae As Regex = New Regex(".{10}\s*\d\s.+\s.+\s+\d+\s([a-zA-Z]{3})(\s\d\d|\s\s\d)(\s.{5})\s*(.+)")
+                Dim regex_wiersza As Regex = New Regex(".{10}\s*\d\s.+\s.+\s+\d+\s([a-zA-Z]{3})(\s\d\d|\s\s\d)(\s.{5})\s*(.+)")
                 Dim Match As Match
 
                 For Each wiersz_z_ftp In _Lista_plikow_na_FTP2
-                    Match = reggae.Match(wiersz_z_ftp)
+                    Match = regex_wiersza.Match(wiersz_z_ftp)
                     Dim dt1 As DateTime
 
                     ' With a time shown the year is absent, so DateTime.Parse assumes the current
@@ -1055,7 +1051,7 @@ Public Class Form1
                     ' three days before now are deleted.
                     If dt1 < Now.AddDays(-1 * kasowanie_starszych_plikow.Trim) Then
                         ' kasuj
-                        Dim _Uri As New Uri(JK_LastChar(FTPAdres, "/") & JK_LastChar(katalog_bufor_plikow_XLSX, "/") & Match.Groups(4).Value.Trim)
+                        Dim _Uri As New Uri(JK_LastChar(FTPAdres, "/") & JK_LastChar(nazwa_folderu_zaimportowanych, "/") & Match.Groups(4).Value.Trim)
 
                         Dim _FtpRequest As FtpWebRequest = WebRequest.Create(_Uri)
                         _FtpRequest.Method = WebRequestMethods.Ftp.DeleteFile
@@ -1095,7 +1091,6 @@ Public Class Form1
             System.Net.ServicePointManager.Expect100Continue = True
             ' Sets the process-wide protocol to TLS 1.2 only, replacing any other enabled
             ' protocols for every later connection in this process.
-            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
             Dim URL_pliku_z_zamówieniami As String = Rejestr_Odczytaj("Adres URL pliku z zamówieniami").ToString.Trim
             Dim katalog_bufor_plikow_URL As String = JK_LastChar(Rejestr_Odczytaj("Katalog plików tymczasowych"), "\")
@@ -1174,15 +1169,15 @@ Public Class Form1
                                     writer.Close()
 
                                     Dim source As Uri = New Uri(FTPAdres_FTP_Export & plik_do_FTP_Export)
-                                    Dim download = CType(FtpWebRequest.Create(source), FtpWebRequest)
-                                    download.Method = WebRequestMethods.Ftp.UploadFile
-                                    download.Credentials = New System.Net.NetworkCredential(FTPLogin_FTP_Export, FTPHaslo_FTP_Export)
-                                    download.UsePassive = Not FTP_active_FTP_Export
-                                    download.Timeout = FTPTimeout_FTP_Export
+                                    Dim upload = CType(FtpWebRequest.Create(source), FtpWebRequest)
+                                    upload.Method = WebRequestMethods.Ftp.UploadFile
+                                    upload.Credentials = New System.Net.NetworkCredential(FTPLogin_FTP_Export, FTPHaslo_FTP_Export)
+                                    upload.UsePassive = Not FTP_active_FTP_Export
+                                    upload.Timeout = FTPTimeout_FTP_Export
 
                                     ' Copy the contents of the file to the request stream.
                                     Using sourceStream As Stream = File.OpenRead(_Plik)
-                                        Using requestStream As Stream = download.GetRequestStream()
+                                        Using requestStream As Stream = upload.GetRequestStream()
                                             sourceStream.CopyTo(requestStream)
                                         End Using
                                     End Using

@@ -233,7 +233,7 @@ Public Class Form1
             Dodatkowe_atrybuty_dokumentu_nazwy(i) = Dodatkowe_atrybuty_dokumentu_nazwy(i).Trim.ToUpper
         Next
 
-        ' Column names are upper-cased to match xn2.Name.ToUpper in the Select Case. Select Case
+        ' Column names are upper-cased to match xml_pole.Name.ToUpper in the Select Case. Select Case
         ' runs only the first matching Case, so if two settings name the same element only the
         ' earlier one takes effect. An empty setting never matches, since element names are never
         ' empty.
@@ -296,34 +296,34 @@ Public Class Form1
                 Try
                     ' Older format: root <Orders>, one <Order> per document, items as <Product>
                     ' under <Products>. Element names are compared case-insensitively.
-                    For Each i1 As Object In doc
-                        If TypeOf i1 Is XmlElement Then
-                            If i1.Name.ToUpper = "Orders".ToUpper Then
+                    For Each xml_wezel As Object In doc
+                        If TypeOf xml_wezel Is XmlElement Then
+                            If xml_wezel.Name.ToUpper = "Orders".ToUpper Then
 
                                 '1-sza petla TAG CONTENT
-                                For Each ach As XmlElement In i1
+                                For Each xml_zamowienie As XmlElement In xml_wezel
 
                                     TSL_Status_Ustaw_Ikone(My.Resources.Resources.STOPY_16x16)
 
-                                    If ach.Name.ToUpper = "Order".ToUpper Then
+                                    If xml_zamowienie.Name.ToUpper = "Order".ToUpper Then
 
                                         Dim _Dokument_HA As New Dokument_HA_Class
 
-                                        For Each xn2 As XmlElement In ach '2-ga petla
+                                        For Each xml_pole As XmlElement In xml_zamowienie '2-ga petla
 
                                             Dim Wartosc_pozycji As String = ""
 
-                                            If Not String.IsNullOrEmpty(xn2.InnerText) Then
+                                            If Not String.IsNullOrEmpty(xml_pole.InnerText) Then
                                                 ' Document-level values are upper-cased, so names,
                                                 ' addresses, e-mails, statuses and attribute values
                                                 ' are stored in capitals. Product values keep their
                                                 ' case, which matters for the case-sensitive Replace
                                                 ' on image addresses.
-                                                Wartosc_pozycji = xn2.InnerText.ToUpper.Trim
+                                                Wartosc_pozycji = xml_pole.InnerText.ToUpper.Trim
 
                                             End If
 
-                                            Select Case xn2.Name.ToUpper
+                                            Select Case xml_pole.Name.ToUpper
 
                                                 Case Nazwa_kolumny_Nr_Zamowienia
                                                     _Dokument_HA.NumerPelny = Wartosc_pozycji.Replace(".", ",")
@@ -374,21 +374,21 @@ Public Class Form1
                                                 ' These three become document attributes, and the
                                                 ' status is also kept in StatusDokumentu.
                                                 Case Nazwa_kolumny_Nazwa_wysylki, Nazwa_kolumny_Opis_zamowienia, Nazwa_kolumny_Status_zamowienia
-                                                    If xn2.Name.ToUpper = Nazwa_kolumny_Status_zamowienia Then
+                                                    If xml_pole.Name.ToUpper = Nazwa_kolumny_Status_zamowienia Then
                                                         _Dokument_HA.StatusDokumentu = Wartosc_pozycji
                                                     End If
                                                     If Dopisuj_atrybuty_dokumentu_do_Opisu Then
-                                                        _Dokument_HA.Opis &= xn2.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
+                                                        _Dokument_HA.Opis &= xml_pole.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
                                                     End If
-                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xn2.Name.ToUpper, .Wartosc = Wartosc_pozycji})
+                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole.Name.ToUpper, .Wartosc = Wartosc_pozycji})
 
                                                 ' Only "1" counts as yes. Any other value, including
                                                 ' an empty one, is stored as "Nie".
                                                 Case Nazwa_kolumny_Faktura
                                                     If Dopisuj_atrybuty_dokumentu_do_Opisu Then
-                                                        _Dokument_HA.Opis &= xn2.Name.ToUpper & ":" & IIf(Wartosc_pozycji = "1", "Tak", "Nie") & vbNewLine
+                                                        _Dokument_HA.Opis &= xml_pole.Name.ToUpper & ":" & IIf(Wartosc_pozycji = "1", "Tak", "Nie") & vbNewLine
                                                     End If
-                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xn2.Name.ToUpper, .Wartosc = IIf(Wartosc_pozycji = "1", "Tak", "Nie")})
+                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole.Name.ToUpper, .Wartosc = IIf(Wartosc_pozycji = "1", "Tak", "Nie")})
 
                                                 Case Nazwa_kolumny_Email_platnika
                                                     ' Payer e-mail and phone are copied to the recipient
@@ -475,21 +475,21 @@ Public Class Form1
                                                 Case "Products".ToUpper
 
                                                     '3-cia petla
-                                                    For Each yyy3 As XmlElement In xn2
-                                                        If yyy3.Name.ToUpper = "Product".ToUpper Then
+                                                    For Each xml_pozycja As XmlElement In xml_pole
+                                                        If xml_pozycja.Name.ToUpper = "Product".ToUpper Then
                                                             Dim _Pozycja_HA As New Dokument_HA_Class.Pozycja_HA
                                                             _Pozycja_HA.Inicjuj_Wartosci()
 
-                                                            For Each yyy4 As XmlElement In yyy3 '4-ta petla
+                                                            For Each xml_pole_pozycji As XmlElement In xml_pozycja '4-ta petla
 
                                                                 Dim Wartosc_pozycji2 As String = ""
 
-                                                                If Not String.IsNullOrEmpty(yyy4.InnerText) Then
-                                                                    Wartosc_pozycji2 = yyy4.InnerText.ToString.Trim
+                                                                If Not String.IsNullOrEmpty(xml_pole_pozycji.InnerText) Then
+                                                                    Wartosc_pozycji2 = xml_pole_pozycji.InnerText.Trim
 
                                                                 End If
 
-                                                                Select Case yyy4.Name.ToUpper
+                                                                Select Case xml_pole_pozycji.Name.ToUpper
                                                                     Case Nazwa_kolumny_Kod_towaru
                                                                         _Pozycja_HA.KodTowaru = Wartosc_pozycji2
 
@@ -513,12 +513,12 @@ Public Class Form1
 
                                                                     Case Nazwa_kolumny_product_image_front
                                                                         If Not Wartosc_pozycji2 = "" Then
-                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = yyy4.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_front_do_usuniecia, "")})
+                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole_pozycji.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_front_do_usuniecia, "")})
                                                                         End If
 
                                                                     Case Nazwa_kolumny_product_image_back
                                                                         If Not Wartosc_pozycji2 = "" Then
-                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = yyy4.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_back_do_usuniecia, "")})
+                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole_pozycji.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_back_do_usuniecia, "")})
                                                                         End If
 
                                                                     Case Else
@@ -531,8 +531,8 @@ Public Class Form1
                                                                 ' a second time. Image addresses are then stored
                                                                 ' both trimmed and as read.
                                                                 If Not Wartosc_pozycji2 = "" Then
-                                                                    If Dodatkowe_atrybuty_pozycji_nazwy.Contains(yyy4.Name.ToUpper) Then
-                                                                        _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = yyy4.Name.ToUpper, .Wartosc = Wartosc_pozycji2})
+                                                                    If Dodatkowe_atrybuty_pozycji_nazwy.Contains(xml_pole_pozycji.Name.ToUpper) Then
+                                                                        _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole_pozycji.Name.ToUpper, .Wartosc = Wartosc_pozycji2})
                                                                     End If
                                                                 End If
 
@@ -553,11 +553,11 @@ Public Class Form1
                                             ' added twice, and written twice to Opis when that
                                             ' option is on.
                                             If Not Wartosc_pozycji = "" Then
-                                                If Dodatkowe_atrybuty_dokumentu_nazwy.Contains(xn2.Name.ToUpper) Then
+                                                If Dodatkowe_atrybuty_dokumentu_nazwy.Contains(xml_pole.Name.ToUpper) Then
                                                     If Dopisuj_atrybuty_dokumentu_do_Opisu Then
-                                                        _Dokument_HA.Opis &= xn2.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
+                                                        _Dokument_HA.Opis &= xml_pole.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
                                                     End If
-                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xn2.Name.ToUpper, .Wartosc = Wartosc_pozycji})
+                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole.Name.ToUpper, .Wartosc = Wartosc_pozycji})
                                                 End If
                                             End If
                                         Next
@@ -592,29 +592,29 @@ Public Class Form1
                     ' Newer format: root <data>, one <post> per document, items as <Item> under
                     ' <OrderItems>. It also fills NumerObcyDokumentu and reads the NrID column,
                     ' which the older format does not.
-                    For Each i1 As Object In doc
-                        If TypeOf i1 Is XmlElement Then
-                            If i1.Name.ToUpper = "data".ToUpper Then
+                    For Each xml_wezel As Object In doc
+                        If TypeOf xml_wezel Is XmlElement Then
+                            If xml_wezel.Name.ToUpper = "data".ToUpper Then
 
                                 '1-sza petla TAG CONTENT
-                                For Each ach As XmlElement In i1
+                                For Each xml_zamowienie As XmlElement In xml_wezel
 
                                     TSL_Status_Ustaw_Ikone(My.Resources.Resources.STOPY_16x16)
 
-                                    If ach.Name.ToUpper = "post".ToUpper Then
+                                    If xml_zamowienie.Name.ToUpper = "post".ToUpper Then
 
                                         Dim _Dokument_HA As New Dokument_HA_Class
 
-                                        For Each xn2 As XmlElement In ach '2-ga petla
+                                        For Each xml_pole As XmlElement In xml_zamowienie '2-ga petla
 
                                             Dim Wartosc_pozycji As String = ""
 
-                                            If Not String.IsNullOrEmpty(xn2.InnerText) Then
-                                                Wartosc_pozycji = xn2.InnerText.ToUpper.Trim
+                                            If Not String.IsNullOrEmpty(xml_pole.InnerText) Then
+                                                Wartosc_pozycji = xml_pole.InnerText.ToUpper.Trim
 
                                             End If
 
-                                            Select Case xn2.Name.ToUpper
+                                            Select Case xml_pole.Name.ToUpper
 
                                                 Case Nazwa_kolumny_Nr_Zamowienia
                                                     _Dokument_HA.NumerPelny = Wartosc_pozycji.Replace(".", ",")
@@ -650,19 +650,19 @@ Public Class Form1
                                                     End If
 
                                                 Case Nazwa_kolumny_Nazwa_wysylki, Nazwa_kolumny_Opis_zamowienia, Nazwa_kolumny_Status_zamowienia
-                                                    If xn2.Name.ToUpper = Nazwa_kolumny_Status_zamowienia Then
+                                                    If xml_pole.Name.ToUpper = Nazwa_kolumny_Status_zamowienia Then
                                                         _Dokument_HA.StatusDokumentu = Wartosc_pozycji
                                                     End If
                                                     If Dopisuj_atrybuty_dokumentu_do_Opisu Then
-                                                        _Dokument_HA.Opis &= xn2.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
+                                                        _Dokument_HA.Opis &= xml_pole.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
                                                     End If
-                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xn2.Name.ToUpper, .Wartosc = Wartosc_pozycji})
+                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole.Name.ToUpper, .Wartosc = Wartosc_pozycji})
 
                                                 Case Nazwa_kolumny_Faktura
                                                     If Dopisuj_atrybuty_dokumentu_do_Opisu Then
-                                                        _Dokument_HA.Opis &= xn2.Name.ToUpper & ":" & IIf(Wartosc_pozycji = "1", "Tak", "Nie") & vbNewLine
+                                                        _Dokument_HA.Opis &= xml_pole.Name.ToUpper & ":" & IIf(Wartosc_pozycji = "1", "Tak", "Nie") & vbNewLine
                                                     End If
-                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xn2.Name.ToUpper, .Wartosc = IIf(Wartosc_pozycji = "1", "Tak", "Nie")})
+                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole.Name.ToUpper, .Wartosc = IIf(Wartosc_pozycji = "1", "Tak", "Nie")})
 
                                                 Case Nazwa_kolumny_Email_platnika
                                                     _Dokument_HA.Platnik.Adres.Email = Wartosc_pozycji
@@ -733,21 +733,21 @@ Public Class Form1
                                                 Case "OrderItems".ToUpper
 
                                                     '3-cia petla
-                                                    For Each yyy3 As XmlElement In xn2
-                                                        If yyy3.Name.ToUpper = "Item".ToUpper Then
+                                                    For Each xml_pozycja As XmlElement In xml_pole
+                                                        If xml_pozycja.Name.ToUpper = "Item".ToUpper Then
                                                             Dim _Pozycja_HA As New Dokument_HA_Class.Pozycja_HA
                                                             _Pozycja_HA.Inicjuj_Wartosci()
 
-                                                            For Each yyy4 As XmlElement In yyy3 '4-ta petla
+                                                            For Each xml_pole_pozycji As XmlElement In xml_pozycja '4-ta petla
 
                                                                 Dim Wartosc_pozycji2 As String = ""
 
-                                                                If Not String.IsNullOrEmpty(yyy4.InnerText) Then
-                                                                    Wartosc_pozycji2 = yyy4.InnerText.ToString.Trim
+                                                                If Not String.IsNullOrEmpty(xml_pole_pozycji.InnerText) Then
+                                                                    Wartosc_pozycji2 = xml_pole_pozycji.InnerText.Trim
 
                                                                 End If
 
-                                                                Select Case yyy4.Name.ToUpper
+                                                                Select Case xml_pole_pozycji.Name.ToUpper
                                                                     Case Nazwa_kolumny_Kod_towaru
                                                                         _Pozycja_HA.KodTowaru = Wartosc_pozycji2
 
@@ -771,12 +771,12 @@ Public Class Form1
 
                                                                     Case Nazwa_kolumny_product_image_front
                                                                         If Not Wartosc_pozycji2 = "" Then
-                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = yyy4.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_front_do_usuniecia, "")})
+                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole_pozycji.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_front_do_usuniecia, "")})
                                                                         End If
 
                                                                     Case Nazwa_kolumny_product_image_back
                                                                         If Not Wartosc_pozycji2 = "" Then
-                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = yyy4.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_back_do_usuniecia, "")})
+                                                                            _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole_pozycji.Name.ToUpper, .Wartosc = Wartosc_pozycji2.Replace(url_img_back_do_usuniecia, "")})
                                                                         End If
 
                                                                     Case Else
@@ -785,8 +785,8 @@ Public Class Form1
                                                                 End Select
 
                                                                 If Not Wartosc_pozycji2 = "" Then
-                                                                    If Dodatkowe_atrybuty_pozycji_nazwy.Contains(yyy4.Name.ToUpper) Then
-                                                                        _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = yyy4.Name.ToUpper, .Wartosc = Wartosc_pozycji2})
+                                                                    If Dodatkowe_atrybuty_pozycji_nazwy.Contains(xml_pole_pozycji.Name.ToUpper) Then
+                                                                        _Pozycja_HA.Atrybuty.DodajAtrybut(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole_pozycji.Name.ToUpper, .Wartosc = Wartosc_pozycji2})
                                                                     End If
                                                                 End If
 
@@ -803,11 +803,11 @@ Public Class Form1
                                             End Select
 
                                             If Not Wartosc_pozycji = "" Then
-                                                If Dodatkowe_atrybuty_dokumentu_nazwy.Contains(xn2.Name.ToUpper) Then
+                                                If Dodatkowe_atrybuty_dokumentu_nazwy.Contains(xml_pole.Name.ToUpper) Then
                                                     If Dopisuj_atrybuty_dokumentu_do_Opisu Then
-                                                        _Dokument_HA.Opis &= xn2.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
+                                                        _Dokument_HA.Opis &= xml_pole.Name.ToUpper & ":" & Wartosc_pozycji & vbNewLine
                                                     End If
-                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xn2.Name.ToUpper, .Wartosc = Wartosc_pozycji})
+                                                    _Dokument_HA.Atrybuty_AddNew(New Atrybuty_Class.Atrybut With {.Typ = Atrybuty_Class.Atrybut_Typ.Normalny, .Kod = xml_pole.Name.ToUpper, .Wartosc = Wartosc_pozycji})
                                                 End If
                                             End If
                                         Next

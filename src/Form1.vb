@@ -172,8 +172,7 @@ Public Class Form1
 
         Application.DoEvents()
         Dim Zawartosc_pliku As String = ""
-        Dim coding As System.Text.Encoding = System.Text.Encoding.UTF8
-        Dim objReader As New System.IO.StreamReader(Plik, coding)
+        Dim objReader As New System.IO.StreamReader(Plik, System.Text.Encoding.UTF8)
 
         Zawartosc_pliku = objReader.ReadToEnd()
         objReader.Close()
@@ -955,11 +954,9 @@ Public Class Form1
 
                 If Zawartosc_pliku.Trim <> "" Then
 
-                    Dim _UTF8 As New UTF8Encoding()
-
                     ' The local copy is overwritten on every run and written as UTF-8 without a
                     ' byte order mark, which the reader decodes as UTF-8.
-                    Dim _Zapis_pliku As New System.IO.StreamWriter(katalog_bufor_plikow & nazwa_pliku, False, _UTF8)
+                    Dim _Zapis_pliku As New System.IO.StreamWriter(katalog_bufor_plikow & nazwa_pliku, False, New UTF8Encoding())
                     Zawartosc_pliku = JK_Konwertuj_Tekst_WIN_UTF8(Zawartosc_pliku)
                     _Zapis_pliku.Write(Zawartosc_pliku)
                     _Zapis_pliku.Flush()
@@ -1113,9 +1110,7 @@ Public Class Form1
 
             If Zawartosc_pliku_jako_tekst.Trim <> "" Then
 
-                Dim _UTF8 As New UTF8Encoding()
-
-                Dim _Zapis_pliku As New System.IO.StreamWriter(katalog_bufor_plikow_URL & "JK_Import_RO.xml", False, _UTF8)
+                Dim _Zapis_pliku As New System.IO.StreamWriter(katalog_bufor_plikow_URL & "JK_Import_RO.xml", False, New UTF8Encoding())
                 _Zapis_pliku.Write(Zawartosc_pliku_jako_tekst)
                 _Zapis_pliku.Flush()
                 _Zapis_pliku.Close()

@@ -343,7 +343,7 @@ Module GenerujDokumenty_RO
                 ' "PRZELEW".
                 Dim _Tablica_mapowania_form_platnosci = JK_Rejestry.Rejestr_Odczytaj("Mapowanie form płatności", False).ToString.Split("#")
                 For Each _Tablica_mapowania_form_platnosci_Element In _Tablica_mapowania_form_platnosci
-                    Dim _Mapowanie As String() = _Tablica_mapowania_form_platnosci_Element.ToString.Split(";")
+                    Dim _Mapowanie As String() = _Tablica_mapowania_form_platnosci_Element.Split(";")
                     If Not _Zmapowane_formy_platnosci.ContainsKey(_Mapowanie(0).ToUpper.Trim) Then
                         _Zmapowane_formy_platnosci.Add(_Mapowanie(0).ToUpper.Trim, _Mapowanie(1).ToUpper.Trim)
                     End If
@@ -566,7 +566,6 @@ Module GenerujDokumenty_RO
                             Faktura.PodAdres.Miasto = If(Dokument_temp.Platnik.Adres.Miasto Is Nothing, "", Dokument_temp.Platnik.Adres.Miasto)
                             Faktura.PodAdres.KodPocztowy = If(Dokument_temp.Platnik.Adres.KodPocztowy Is Nothing, "", Dokument_temp.Platnik.Adres.KodPocztowy)
                             Faktura.PodAdres.Ulica = If(Dokument_temp.Platnik.Adres.Ulica Is Nothing, "", Dokument_temp.Platnik.Adres.Ulica)
-                            Faktura.PodAdres.Miasto = If(Dokument_temp.Platnik.Adres.Miasto Is Nothing, "", Dokument_temp.Platnik.Adres.Miasto)
                         End If
 
                         ' The recipient is found by NIP only. When that lookup throws, the one-off
@@ -600,7 +599,6 @@ Module GenerujDokumenty_RO
                             Faktura.OdbAdres.Miasto = If(Dokument_temp.Odbiorca.Adres.Miasto Is Nothing, "", Dokument_temp.Odbiorca.Adres.Miasto)
                             Faktura.OdbAdres.KodPocztowy = If(Dokument_temp.Odbiorca.Adres.KodPocztowy Is Nothing, "", Dokument_temp.Odbiorca.Adres.KodPocztowy)
                             Faktura.OdbAdres.Ulica = If(Dokument_temp.Odbiorca.Adres.Ulica Is Nothing, "", Dokument_temp.Odbiorca.Adres.Ulica)
-                            Faktura.OdbAdres.Miasto = If(Dokument_temp.Odbiorca.Adres.Miasto Is Nothing, "", Dokument_temp.Odbiorca.Adres.Miasto)
                             Faktura.OdbNipE = If(Dokument_temp.Odbiorca.Nip Is Nothing, "", Dokument_temp.Odbiorca.Nip)
                             ' The country code is set only when the helper returns a non-blank
                             ' value; otherwise the existing value stays.

@@ -132,7 +132,7 @@ Module GenerujDokumenty_RO
 
                 Dim _Kotroluj_Istnienie_Zamowienia_RO_Warunek_NumerObcy As Boolean
                 Dim _Symbol_Dokumentu_RO, _Kod_atrybutu_Aplikacja, _Kod_atrybutu_Status_Dokumentu As String
-                Dim _Lista_Statusow_Importowanie_Dopuszczone As String
+                Dim _Lista_Statusow_Pomijanych As String
                 Dim _Status_Dokumentu_Bufor, _Status_Dokumentu_Zatwierdzony As String
                 _Kotroluj_Istnienie_Zamowienia_RO_Warunek_NumerObcy = (JK_Rejestry.Rejestr_Odczytaj("Czy kontrolować istnienie zamówienia (sprawdzenie: Nr.zamówienia) <Tak/Nie>", False).ToString.Trim().ToUpper() = "TAK")
                 _Symbol_Dokumentu_RO = JK_Rejestry.Rejestr_Odczytaj("Symbol dokumentu RO", False).ToString.Trim.ToUpper
@@ -140,7 +140,7 @@ Module GenerujDokumenty_RO
                 _Kod_atrybutu_Status_Dokumentu = JK_Rejestry.Rejestr_Odczytaj("Kod atrybutu ze statusem dokumentu", False).ToString.Trim
                 ' The default value is "wc-pending;wc-on-hold;wc-cancelled", and it is passed to
                 ' the admission check below.
-                _Lista_Statusow_Importowanie_Dopuszczone = JK_Rejestry.Rejestr_Odczytaj("Lista statusów dokumentów powodujących pominięcie dokumentu podczas importu", False).ToString.Trim
+                _Lista_Statusow_Pomijanych = JK_Rejestry.Rejestr_Odczytaj("Lista statusów dokumentów powodujących pominięcie dokumentu podczas importu", False).ToString.Trim
                 _Status_Dokumentu_Bufor = JK_Rejestry.Rejestr_Odczytaj("Ustaw ten status dla nowego RO w buforze", False).ToString.Trim
                 _Status_Dokumentu_Zatwierdzony = JK_Rejestry.Rejestr_Odczytaj("Ustaw ten status dla nowego RO NIE w buforze (zatwierdzonego)", False).ToString.Trim
 
@@ -151,7 +151,7 @@ Module GenerujDokumenty_RO
                 ' ZAPŁATA PRZELEWEM → PRZELEW. A pair without ";" throws at index 1 and ends the
                 ' import.
                 For Each Para In JK_Rejestry.Rejestr_Odczytaj("Mapowanie form płatności", False).ToString.Split("#"c)
-                    Dim Rozbicie = Para.ToString.Split(";"c)
+                    Dim Rozbicie = Para.Split(";"c)
                     If _Mapowanie_Form_Platnosci_KEY_VALUE.ContainsKey(Rozbicie(0).ToUpper.Trim) = False Then _Mapowanie_Form_Platnosci_KEY_VALUE.Add(Rozbicie(0).ToUpper.Trim, Rozbicie(1).ToUpper.Trim)
                 Next
 
@@ -184,7 +184,7 @@ Module GenerujDokumenty_RO
                     End With
                 Next
 
-                Kontrola_Dopuszczenia_Dokumentu_Do_Importu(_Dokumenty_HA, _Lista_Statusow_Importowanie_Dopuszczone, Form1)
+                Kontrola_Dopuszczenia_Dokumentu_Do_Importu(_Dokumenty_HA, _Lista_Statusow_Pomijanych, Form1)
 
                 If _Kotroluj_Istnienie_Zamowienia_RO_Warunek_NumerObcy Then Kontrola_Duplikacji_RO_TrN_NumerObcy(False, _Dokumenty_HA, _Symbol_Dokumentu_RO, _Kod_atrybutu_Aplikacja, Form1, "")
 
@@ -350,7 +350,6 @@ Module GenerujDokumenty_RO
                                 Faktura.PodAdres.Miasto = .Platnik.Adres.Miasto & ""
                                 Faktura.PodAdres.KodPocztowy = .Platnik.Adres.KodPocztowy & ""
                                 Faktura.PodAdres.Ulica = .Platnik.Adres.Ulica & ""
-                                Faktura.PodAdres.Miasto = .Platnik.Adres.Miasto & ""
 
                             End If
 
@@ -399,7 +398,6 @@ Module GenerujDokumenty_RO
                                 Faktura.OdbAdres.Miasto = .Odbiorca.Adres.Miasto & ""
                                 Faktura.OdbAdres.KodPocztowy = .Odbiorca.Adres.KodPocztowy & ""
                                 Faktura.OdbAdres.Ulica = .Odbiorca.Adres.Ulica & ""
-                                Faktura.OdbAdres.Miasto = .Odbiorca.Adres.Miasto & ""
 
                                 Faktura.OdbNipE = .Odbiorca.Nip & ""
                                 Dim _Kraj_Nip_E = JK_Oddaj_Kraj_UE_ISO(Faktura.OdbAdres.Kraj)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports JK_Import_RO_Woocommerce
 
-''' <summary>Jobs 5 and 6: the automat's tick, as Form1_Load joined it, against an FTP server on this machine.</summary>
+''' <summary>The automat's tick in FTP and in URL mode, as Form1_Load joined it, against an FTP server on this machine.</summary>
 Public Class Test_Automat
     Implements IDisposable
     Private ReadOnly Serwer As Process

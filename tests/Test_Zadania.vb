@@ -1,7 +1,7 @@
 Imports JK_Bibliotekax_4
 Imports JK_Import_RO_Woocommerce
 
-''' <summary>Jobs 2, 3, 4 and 7 of the program, each as its user runs it.</summary>
+''' <summary>Opcje, the manual read, the import and the tray, each as its user runs it.</summary>
 Public Class Test_Zadania
 
     Public Const Dwa_Zamowienia As String =

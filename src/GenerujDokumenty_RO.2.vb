@@ -313,7 +313,7 @@ Module GenerujDokumenty_RO
                 Dim Zmienna_Licznik As Integer = 0
                 Dim Nr_zamówienia As String = ""
                 Dim Numer_ID_Zapisywanego As String = ""
-                Dim _Pierwszy_Obieg_Petli = True
+                Dim _Dokument_Do_Zapisu = True
                 ' Boolean settings are true only for "Tak" in any letter case, with surrounding
                 ' spaces ignored. Any other value counts as "Nie".
                 Dim Generujemy_bufor As Boolean = JK_Rejestry.Rejestr_Odczytaj("Czy zapisywać dokumenty do Bufora <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK"
@@ -408,7 +408,7 @@ Module GenerujDokumenty_RO
                     Zmienna_Licznik += 1
                     If Nr_zamówienia <> Dokument_temp.NumerPelny Then
                         '*** Zapisuję poprzedni Dokument
-                        If Not IsNothing(JK_OPT_Sesja) And _Pierwszy_Obieg_Petli = True Then
+                        If Not IsNothing(JK_OPT_Sesja) And _Dokument_Do_Zapisu = True Then
                             '*** Zapisywanie sesji
                             Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...", False, "", False, False)
                             TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca,
@@ -461,7 +461,7 @@ Module GenerujDokumenty_RO
                                                                       True,
                                                                       False)
 
-                                _Pierwszy_Obieg_Petli = False
+                                _Dokument_Do_Zapisu = False
                             End Try
                             System.Windows.Forms.Application.DoEvents()
                         End If
@@ -472,7 +472,7 @@ Module GenerujDokumenty_RO
                             Form_Status_Dodaj_Opis("#CWersja DEMO zapisuje tylko 5 dokumentów!", False, "", False, False)
                             If Zmienna_Licznik > 5 Then Exit For
                         End If
-                        _Pierwszy_Obieg_Petli = True
+                        _Dokument_Do_Zapisu = True
                         '*** Zakładam nowy Dokument
                         JK_Redukuj_Pamiec()
                         Nr_zamówienia = Dokument_temp.NumerPelny
@@ -683,11 +683,11 @@ Module GenerujDokumenty_RO
                                           Dokument_temp.Pozycje.ToArray,
                                           My.Forms.Form1,
                                           Zakladaj_Wiele_Atrybutow_Pozycji,
-                                          False) = False Then _Pierwszy_Obieg_Petli = False
+                                          False) = False Then _Dokument_Do_Zapisu = False
                 Next
 
                 '*** Zapisywanie ostatniej sesji
-                If Not IsNothing(JK_OPT_Sesja) And _Pierwszy_Obieg_Petli = True Then
+                If Not IsNothing(JK_OPT_Sesja) And _Dokument_Do_Zapisu = True Then
                     Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...", False, "", False, False)
                     Faktura.Bufor = IIf(Generujemy_bufor = True, 1, 0)
                     Try

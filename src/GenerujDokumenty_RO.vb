@@ -110,7 +110,7 @@ Module GenerujDokumenty_RO
 
                 Dim _Licznik_Dokumentow As Integer = 0
                 Dim _Poprzedni_Dokument_NumerPelny As String = ""
-                Dim _Unikalny_Nr_dokumentów As Boolean = True
+                Dim _Dokument_Do_Zapisu As Boolean = True
 
 
                 ' Each Tak/Nie option is on only when its trimmed value equals TAK in any letter
@@ -204,7 +204,7 @@ Module GenerujDokumenty_RO
                         ' down, it becomes a second document.
                         If _Poprzedni_Dokument_NumerPelny <> .NumerPelny Then
                             'Dopisuję nowy dokument, zapisuję dotychczasowy  bufor
-                            If IsNothing(JK_OPT_Sesja) = False And _Unikalny_Nr_dokumentów Then
+                            If IsNothing(JK_OPT_Sesja) = False And _Dokument_Do_Zapisu Then
                                 Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...", False, "", False, False)
                                 Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Zapisz_do_Optimy_24x24, "Zapisuję dokument do bazy...", False, False)
                                 Windows.Forms.Application.DoEvents()
@@ -235,7 +235,7 @@ Module GenerujDokumenty_RO
                                     ' A failed save affects only this document, because the flag
                                     ' is set back to True just below before the next one is
                                     ' started.
-                                    _Unikalny_Nr_dokumentów = False
+                                    _Dokument_Do_Zapisu = False
                                 End Try
 
                                 Windows.Forms.Application.DoEvents()
@@ -250,7 +250,7 @@ Module GenerujDokumenty_RO
                             End If
                             ' This comes after the save above, so a failure in one document never
                             ' blocks the documents that follow.
-                            _Unikalny_Nr_dokumentów = True
+                            _Dokument_Do_Zapisu = True
 
                             JK_Redukuj_Pamiec()
 
@@ -475,14 +475,14 @@ Module GenerujDokumenty_RO
                         ' Every row of a group adds its positions to the same Faktura. If adding
                         ' fails, the document is held back from both the next save and the final
                         ' save. The flag is set back to True when the next order number begins.
-                        If JK_OPT_Dodaj_Pozycje_HA(JK_OPT_Sesja, Faktura, .Pozycje.ToArray(), Form1, _Zakladaj_wiele_atrybutow_Pozycje, False) = False Then _Unikalny_Nr_dokumentów = False
+                        If JK_OPT_Dodaj_Pozycje_HA(JK_OPT_Sesja, Faktura, .Pozycje.ToArray(), Form1, _Zakladaj_wiele_atrybutow_Pozycje, False) = False Then _Dokument_Do_Zapisu = False
 
                     End With
                 Next
 
                 'zapisanie gotowego dokumentu do Optimy ----(jeżeli nie ma błędów)---------------------------------------
 
-                If IsNothing(JK_OPT_Sesja) = False And _Unikalny_Nr_dokumentów Then
+                If IsNothing(JK_OPT_Sesja) = False And _Dokument_Do_Zapisu Then
                     Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...", False, "", False, False)
                     Faktura.Bufor = IIf(_Czy_Zapisywać_dokumenty_do_Bufora, 1, 0)
 
